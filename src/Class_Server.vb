@@ -47,7 +47,7 @@ Public Class Class_Server
 
     Public Sub stop_server()
 
-        For Each singleClient As DictionaryEntry In clientsList
+        For Each singleClient As DictionaryEntry In New Hashtable(clientsList)
             CType(singleClient.Value, handleClinet).closeClient()
         Next
 
@@ -81,7 +81,7 @@ Public Class Class_Server
 
         Dim networkStream = clientSocket.GetStream()
 
-        Dim outStream As Byte() = System.Text.Encoding.Default.GetBytes(data)
+        Dim outStream As Byte() = System.Text.Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage).GetBytes(data)
         networkStream.Write(outStream, 0, outStream.Length)
         networkStream.Flush()
 
@@ -205,12 +205,12 @@ Public Class Class_Server
 
         Public Sub startClient(ByVal _serv As Class_Server)
 
-            Dim clientThread As Thread = New Thread(AddressOf doListen)
-            clientThread.Start()
-
             AddHandler OnRead, AddressOf _serv.Client_OnRead
             AddHandler Disconnect, AddressOf _serv.Client_Disconnect
             AddHandler messege, AddressOf _serv.msg
+
+            Dim clientThread As Thread = New Thread(AddressOf doListen)
+            clientThread.Start()
 
         End Sub
 
@@ -280,6 +280,8 @@ Public Class Class_Server
                                 RaiseEvent messege("Неправильная контрольная сумма ")
 
                             End If
+
+                            i1 = 0
 
                         Else
 
