@@ -12,7 +12,7 @@ Public Class Class_Server
 
     Private ip As IPAddress
     Private server_Listener As TcpListener
-    Public clientsList As Hashtable = New Hashtable
+    Public clientsList As Hashtable = Hashtable.Synchronized(New Hashtable)
 
     '====================== Описание событий
     ' Тот, который отправил строку мне никогда не нужен - так как он мне расскажет это сам в OnReadEvent
@@ -47,7 +47,7 @@ Public Class Class_Server
 
     Public Sub stop_server()
 
-        For Each singleClient As DictionaryEntry In New Hashtable(clientsList)
+        For Each singleClient As DictionaryEntry In CType(clientsList.Clone(), Hashtable)
             CType(singleClient.Value, handleClinet).closeClient()
         Next
 
@@ -89,7 +89,7 @@ Public Class Class_Server
 
     Public Sub Send_all(ByVal data As String)
 
-        For Each singleClient As DictionaryEntry In clientsList
+        For Each singleClient As DictionaryEntry In CType(clientsList.Clone(), Hashtable)
             Send_user(CType(singleClient.Value, handleClinet), data)
         Next
 
@@ -112,12 +112,12 @@ Public Class Class_Server
 
                 Dim newClient As handleClinet = New handleClinet(clientSocket, counter)
 
-                ' -- стартуем, запускаем первый раз  клиента 
-                newClient.startClient(Me)
-
                 clientsList.Add(newClient.ID, newClient)
 
                 RaiseEvent Connect(newClient)
+
+                ' -- стартуем, запускаем первый раз  клиента 
+                newClient.startClient(Me)
 
             Loop
 
@@ -153,6 +153,7 @@ Public Class Class_Server
 
         Public Fbytes(131071) As Byte
         Public i1 As Integer
+        Private Shared fileLock As New Object
 
 
         ' Тот, который отправил строку мне никогда не нужен - так как он мне расскажет это сам в OnReadEvent
@@ -236,7 +237,7 @@ Public Class Class_Server
 
                         Next
 
-                        For i = 0 To 1000
+                        For i = 0 To i1 + readCount - 1
                             inStream = Fbytes(i)
                             bytesFromSocket(i) = inStream
                         Next
@@ -286,12 +287,12 @@ Public Class Class_Server
                         Else
 
 
-                            For j = 0 To 1000
+                            For j = 0 To i1 + readCount - 1
                                 inStream = bytesFromSocket(j)
                                 Fbytes(j) = inStream
                             Next
 
-                            i1 = readCount
+                            i1 += readCount
 
                         End If
                     End If
@@ -365,11 +366,13 @@ Public Class Class_Server
             Dim Filename As String = "c:\МаршрутГлонас.gps"
 
             ' Open file for writing to, and write contents to file. 
-            Dim D2DFile As New FileStream(Filename, FileMode.Append)
+            SyncLock fileLock
+                Using D2DFile As New FileStream(Filename, FileMode.Append)
 
-            D2DFile.Write(bytes, o, i)
+                    D2DFile.Write(bytes, o, i)
 
-            D2DFile.Close()
+                End Using
+            End SyncLock
         End Sub
 
 

@@ -169,8 +169,14 @@ Public Class JobTests
         Assert.Equal(Ack(split), Receive(tracker, 3))
         Send(tracker, whole)
         Assert.Equal(Ack(whole), Receive(tracker, 3))
+        Dim longPacket = Packet(String.Concat(Enumerable.Repeat("next point 55.77N 37.63E ", 60)))
+        For Each part In {longPacket.Take(9), longPacket.Skip(9).Take(1200), longPacket.Skip(1209)}
+            Send(tracker, part.ToArray())
+            Pump(Function() False, 300)
+        Next
+        Assert.Equal(Ack(longPacket), Receive(tracker, 3))
         Assert.True(Pump(Function() Log.Contains("Контрольная сумма  1 80")))
-        Assert.Equal(split.Concat(whole), File.ReadAllBytes(RouteFile))
+        Assert.Equal(split.Concat(whole).Concat(longPacket), File.ReadAllBytes(RouteFile))
     End Sub
 
     <Fact>
