@@ -187,7 +187,7 @@ Public Class Class_Server
 
         Public ReadOnly Property Number() As String
             Get
-                Return clNo.ToString()
+                Return clNo
             End Get
         End Property
 
@@ -226,7 +226,7 @@ Public Class Class_Server
 
             Try
 
-                readCount = stream.Read(bytesFromSocket, 0, CInt(bytesFromSocket.Length))
+                readCount = stream.Read(bytesFromSocket, 0, bytesFromSocket.Length)
 
                 Do While readCount <> 0
 
@@ -247,7 +247,7 @@ Public Class Class_Server
 
                     If bytesFromSocket(0) = &H1 Then
 
-                        y = CInt(bytesFromSocket(2) * 256)
+                        y = bytesFromSocket(2) * 256
                         y += bytesFromSocket(1)
 
                         If y > 32768 Then
@@ -258,13 +258,13 @@ Public Class Class_Server
 
                         If y + 2 = i1 + readCount - 3 Then
 
-                            OutputString = CRC_16(bytesFromSocket, CInt(i1 + readCount))
+                            OutputString = CRC_16(bytesFromSocket, i1 + readCount)
 
                             RaiseEvent OnRead(Me, OutputString)
 
-                            If bytesFromSocket(CInt(readCount + i1 - &H1)) = CRCdata(2) Then
+                            If bytesFromSocket(readCount + i1 - &H1) = CRCdata(2) Then
 
-                                If bytesFromSocket(CInt(readCount + i1 - 2)) = CRCdata(1) Then
+                                If bytesFromSocket(readCount + i1 - 2) = CRCdata(1) Then
 
                                     FileWrite(bytesFromSocket, 0, i1 + readCount)
 
@@ -297,7 +297,7 @@ Public Class Class_Server
                         End If
                     End If
 
-                    readCount = stream.Read(bytesFromSocket, 0, CInt(bytesFromSocket.Length))
+                    readCount = stream.Read(bytesFromSocket, 0, bytesFromSocket.Length)
 
                 Loop
 
