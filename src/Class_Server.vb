@@ -217,7 +217,6 @@ Public Class Class_Server
 
         Private Sub doListen()
 
-            Dim inStream As Integer
             Dim bytesFromSocket(32767) As Byte
             Dim readCount As Integer
             Dim OutputString As String
@@ -232,14 +231,12 @@ Public Class Class_Server
 
                     If bytesFromSocket(0) <> &H1 Then
                         For j = 0 To readCount - 1
-                            inStream = bytesFromSocket(j)
-                            Fbytes(i1 + j) = inStream
+                            Fbytes(i1 + j) = bytesFromSocket(j)
 
                         Next
 
                         For i = 0 To i1 + readCount - 1
-                            inStream = Fbytes(i)
-                            bytesFromSocket(i) = inStream
+                            bytesFromSocket(i) = Fbytes(i)
                         Next
 
                     End If
@@ -288,8 +285,7 @@ Public Class Class_Server
 
 
                             For j = 0 To i1 + readCount - 1
-                                inStream = bytesFromSocket(j)
-                                Fbytes(j) = inStream
+                                Fbytes(j) = bytesFromSocket(j)
                             Next
 
                             i1 += readCount
