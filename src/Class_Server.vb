@@ -220,7 +220,7 @@ Public Class Class_Server
             Dim bytesFromSocket(32767) As Byte
             Dim readCount As Integer
             Dim OutputString As String
-            Dim y As Integer
+            Dim payloadLength As Integer
             Dim j, i As Integer
 
             Try
@@ -244,16 +244,16 @@ Public Class Class_Server
 
                     If bytesFromSocket(0) = &H1 Then
 
-                        y = bytesFromSocket(2) * 256
-                        y += bytesFromSocket(1)
+                        payloadLength = bytesFromSocket(2) * 256
+                        payloadLength += bytesFromSocket(1)
 
-                        If y > 32768 Then
+                        If payloadLength > 32768 Then
 
-                            y -= 32768
+                            payloadLength -= 32768
 
                         End If
 
-                        If y + 2 = i1 + readCount - 3 Then
+                        If payloadLength + 2 = i1 + readCount - 3 Then
 
                             OutputString = CRC_16(bytesFromSocket, i1 + readCount)
 
