@@ -152,7 +152,7 @@ Public Class Class_Server
         Public CRCdata(2) As Byte
 
         Public Fbytes(131071) As Byte
-        Public i1 As Integer
+        Public bufferedCount As Integer
         Private Shared fileLock As New Object
 
 
@@ -231,11 +231,11 @@ Public Class Class_Server
 
                     If bytesFromSocket(0) <> &H1 Then
                         For j = 0 To readCount - 1
-                            Fbytes(i1 + j) = bytesFromSocket(j)
+                            Fbytes(bufferedCount + j) = bytesFromSocket(j)
 
                         Next
 
-                        For i = 0 To i1 + readCount - 1
+                        For i = 0 To bufferedCount + readCount - 1
                             bytesFromSocket(i) = Fbytes(i)
                         Next
 
@@ -253,19 +253,19 @@ Public Class Class_Server
 
                         End If
 
-                        If payloadLength + 2 = i1 + readCount - 3 Then
+                        If payloadLength + 2 = bufferedCount + readCount - 3 Then
 
-                            OutputString = CRC_16(bytesFromSocket, i1 + readCount)
+                            OutputString = CRC_16(bytesFromSocket, bufferedCount + readCount)
 
                             RaiseEvent OnRead(Me, OutputString)
 
-                            If bytesFromSocket(readCount + i1 - &H1) = CRCdata(2) Then
+                            If bytesFromSocket(readCount + bufferedCount - &H1) = CRCdata(2) Then
 
-                                If bytesFromSocket(readCount + i1 - 2) = CRCdata(1) Then
+                                If bytesFromSocket(readCount + bufferedCount - 2) = CRCdata(1) Then
 
-                                    FileWrite(bytesFromSocket, 0, i1 + readCount)
+                                    FileWrite(bytesFromSocket, 0, bufferedCount + readCount)
 
-                                    RaiseEvent messege("Получено  " + (readCount + i1).ToString + "  Байт  " + "Контрольная сумма  " + Hex(CRCdata(1)) + " " + Hex(CRCdata(2)))
+                                    RaiseEvent messege("Получено  " + (readCount + bufferedCount).ToString + "  Байт  " + "Контрольная сумма  " + Hex(CRCdata(1)) + " " + Hex(CRCdata(2)))
 
 
                                 Else
@@ -279,16 +279,16 @@ Public Class Class_Server
 
                             End If
 
-                            i1 = 0
+                            bufferedCount = 0
 
                         Else
 
 
-                            For j = 0 To i1 + readCount - 1
+                            For j = 0 To bufferedCount + readCount - 1
                                 Fbytes(j) = bytesFromSocket(j)
                             Next
 
-                            i1 += readCount
+                            bufferedCount += readCount
 
                         End If
                     End If
