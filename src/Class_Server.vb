@@ -138,7 +138,7 @@ Public Class Class_Server
 
     Public Class handleClinet
 
-        Dim mgID As Guid = Guid.NewGuid()
+        Dim myID As Guid = Guid.NewGuid()
 
         Dim clientSocket As TcpClient
         Dim stream As NetworkStream
@@ -181,7 +181,7 @@ Public Class Class_Server
 
         Public ReadOnly Property ID() As String
             Get
-                Return mgID.ToString()
+                Return myID.ToString()
             End Get
         End Property
 
