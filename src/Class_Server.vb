@@ -312,8 +312,8 @@ Public Class Class_Server
 
         End Sub
         '************************************************** CRC_16 
-        Function CRC_16(ByVal OutputString() As Byte, _
-                 ByVal ii As Integer) As String
+        Function CRC_16(ByVal bytes() As Byte, _
+                 ByVal count As Integer) As String
 
             Dim p As Boolean
             Dim x As String
@@ -327,9 +327,9 @@ Public Class Class_Server
             dwCrc16Poly = &HA001&
             Dim index As Integer = 0
             Dim i As Integer
-            For index = 0 To ii - 3
+            For index = 0 To count - 3
 
-                dwInitReg = dwInitReg Xor OutputString(index)
+                dwInitReg = dwInitReg Xor bytes(index)
 
                 For i = 1 To 8
 
@@ -351,7 +351,7 @@ Public Class Class_Server
 
             CRCdata(2) = (dwInitReg - c) / &H100
 
-            ii = 0
+            count = 0
 
             Return x
 
