@@ -357,15 +357,15 @@ Public Class Class_Server
 
         End Function
 
-        Private Sub FileWrite(ByVal bytes() As Byte, ByVal o As Integer, ByVal i As Integer)
+        Private Sub FileWrite(ByVal bytes() As Byte, ByVal offset As Integer, ByVal count As Integer)
 
             Dim Filename As String = "c:\МаршрутГлонас.gps"
 
             ' Open file for writing to, and write contents to file. 
             SyncLock fileLock
-                Using D2DFile As New FileStream(Filename, FileMode.Append)
+                Using routeFile As New FileStream(Filename, FileMode.Append)
 
-                    D2DFile.Write(bytes, o, i)
+                    routeFile.Write(bytes, offset, count)
 
                 End Using
             End SyncLock
