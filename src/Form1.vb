@@ -35,7 +35,7 @@ Public Class Form1
 
     End Sub
 
-    Private Sub ServerF_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub Form1_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
 
         If SERVER IsNot Nothing Then SERVER.stop_server()
 
